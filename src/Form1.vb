@@ -25,7 +25,7 @@ Public Class Form1
             ProgressBar1.Style = ProgressBarStyle.Blocks
             ProgressBar1.Value = 0
 
-            Dim downloadUrl As String = "https://drive.google.com/uc?export=download&id=" & fileId
+            Dim downloadUrl As String = My.Settings.DownloadUrl & fileId
             downloader.DownloadFileAsync(New Uri(downloadUrl), tempFilePath)
         Catch ex As Exception
             MessageBox.Show("Error starting update: " & ex.Message)
