@@ -6,7 +6,6 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
-Imports CmsInstaller2
 Imports Xunit
 
 ' Runs the updater's own Main from "/", the stand-in for drive C: that stubs/setup.sh makes,
