@@ -13,7 +13,7 @@ Module Program
             Dim context As HttpListenerContext = listener.GetContext()
             Dim id As String = context.Request.QueryString("id")
             Dim filePath As String = Path.Combine(args(1), Path.GetFileName(If(id, "")))
-            If context.Request.Url.AbsolutePath = "/uc" AndAlso context.Request.QueryString("export") = "download" AndAlso id <> "" AndAlso File.Exists(filePath) Then
+            If context.Request.Url.AbsolutePath = "/uc" AndAlso context.Request.QueryString("export") = "download" AndAlso File.Exists(filePath) Then
                 Dim bytes As Byte() = File.ReadAllBytes(filePath)
                 context.Response.ContentLength64 = bytes.Length
                 context.Response.OutputStream.Write(bytes, 0, bytes.Length)
