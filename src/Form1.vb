@@ -59,6 +59,8 @@ Public Class Form1
                 Label1.Text = "Launching application..."
                 If File.Exists(mainAppPath) Then
                     Process.Start(mainAppPath)
+                Else
+                    Throw New FileNotFoundException(mainExeName & " not found after extraction.")
                 End If
 
                 MessageBox.Show("Update completed successfully.", "Success")
@@ -108,20 +110,23 @@ Public Class Form1
 
             Dim winrarPath As String = "C:\Program Files\WinRAR\WinRAR.exe"
             If Not File.Exists(winrarPath) Then
-                MessageBox.Show("WinRAR not found! Please install WinRAR.")
-                Return
+                Throw New FileNotFoundException("WinRAR not found! Please install WinRAR.")
             End If
 
             Dim arguments As String = "x -y """ & rarFilePath & """ """ & extractPath & "\"""
 
-            Dim rarProcess As New Process()
-            rarProcess.StartInfo.FileName = winrarPath
-            rarProcess.StartInfo.Arguments = arguments
-            rarProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            rarProcess.Start()
-            rarProcess.WaitForExit()
+            Using rarProcess As New Process()
+                rarProcess.StartInfo.FileName = winrarPath
+                rarProcess.StartInfo.Arguments = arguments
+                rarProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                rarProcess.Start()
+                rarProcess.WaitForExit()
+                If rarProcess.ExitCode <> 0 Then
+                    Throw New Exception("WinRAR exited with code " & rarProcess.ExitCode)
+                End If
+            End Using
         Catch ex As Exception
-            MessageBox.Show("Extraction error: " & ex.Message)
+            Throw New Exception("Extraction error: " & ex.Message)
         End Try
     End Sub
 

@@ -16,6 +16,8 @@ Public Class UpdaterTests
     Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly drive As String = Path.Combine(work, "drive")
     Private driveServer As Process
+    Private ReadOnly boxes As New List(Of String)
+    Private ReadOnly download As String = Path.Combine(Application.StartupPath, "CMS_CENTERAL_tmp.rar")
 
     Public Sub New()
         Assert.False(Directory.Exists("/CMS_CENTERAL"), "a real /CMS_CENTERAL is in the way")
@@ -41,6 +43,7 @@ Public Class UpdaterTests
     Public Sub Dispose() Implements IDisposable.Dispose
         driveServer.Kill()
         Directory.Delete(work, True)
+        File.Delete(download)
         For Each folder As String In Directory.GetDirectories("/", "CMS_CENTERAL*")
             Directory.Delete(folder, True)
         Next
@@ -64,7 +67,6 @@ Public Class UpdaterTests
     ' Runs Main as the exe does; closes each message box, noting "caption|text", and closes
     ' the window once closeWhen holds for it. Returns the notes once Main has returned.
     Private Function RunUpdater(ByVal closeWhen As Func(Of Form1, Boolean)) As List(Of String)
-        Dim boxes As New List(Of String)
         Dim ended As New ManualResetEventSlim()
         uiWork.Add(
             Sub()
@@ -125,7 +127,7 @@ Public Class UpdaterTests
         Assert.Matches("^/CMS_CENTERAL_bk_\d{8}_\d{6}$", backup)
         Assert.True(File.Exists(Path.Combine(backup, "old.txt")))
         Assert.Equal("new", File.ReadAllText("/CMS_CENTERAL/readme.txt"))
-        Assert.False(File.Exists(Path.Combine(Application.StartupPath, "CMS_CENTERAL_tmp.rar")))
+        Assert.False(File.Exists(download))
         For tries As Integer = 1 To 100
             If File.Exists("/CMS_CENTERAL/started") Then Exit For
             Thread.Sleep(100)
@@ -133,17 +135,33 @@ Public Class UpdaterTests
         Assert.True(File.Exists("/CMS_CENTERAL/started"), "the new CMS_SYSTEM.exe was not started")
     End Sub
 
-    <Fact>
-    Public Sub MissingWinRARIsReported()
-        Dim winrar As String = "/C:\Program Files\WinRAR\WinRAR.exe"
-        File.Move(winrar, winrar & ".away")
+    ' A failed install is reported as a failure, not as success, and keeps a download that was not extracted.
+    <Theory>
+    <InlineData("WinRAR missing", "Extraction error: WinRAR not found!")>
+    <InlineData("WinRAR cannot start", "Extraction error: ")>
+    <InlineData("no archive", "Extraction error: WinRAR exited with code 1")>
+    <InlineData("no CMS_SYSTEM.exe", "CMS_SYSTEM.exe not found after extraction.")>
+    Public Sub FailedInstallIsReportedAsFailure(ByVal fault As String, ByVal reported As String)
+        ' Missing: the link at WinRAR's path goes. Cannot start: the script behind it, which Mono runs, becomes an empty file.
+        Dim winrar As String = If(fault = "WinRAR missing", "/C:\Program Files\WinRAR\WinRAR.exe", "/Program Files/WinRAR/WinRAR.exe")
+        Dim update As String = Path.Combine(drive, "YOUR_DRIVE_FILE_ID")
+        ServeUpdate()
+        If fault.StartsWith("WinRAR") Then File.Move(winrar, winrar & ".away")
+        If fault = "WinRAR cannot start" Then File.WriteAllText(winrar, "")
+        If fault = "no archive" Then File.WriteAllText(update, "<html>error page</html>")
+        If fault = "no CMS_SYSTEM.exe" Then
+            Using archive As ZipArchive = ZipFile.Open(update, ZipArchiveMode.Update)
+                archive.GetEntry("CMS_CENTERAL/CMS_SYSTEM.exe").Delete()
+            End Using
+        End If
         Try
-            ServeUpdate()
-            Dim boxes As List(Of String) = RunUpdater(Function(form) False)
-            Assert.Equal("|WinRAR not found! Please install WinRAR.", boxes(0))
-            Assert.Empty(Directory.GetFiles("/CMS_CENTERAL"))
+            Assert.StartsWith("|Update failed: " & reported, Assert.Single(RunUpdater(Function(form) boxes.Count > 0)))
+            Assert.Equal(fault <> "no CMS_SYSTEM.exe", File.Exists(download))
         Finally
-            File.Move(winrar & ".away", winrar)
+            If fault.StartsWith("WinRAR") Then
+                File.Delete(winrar)
+                File.Move(winrar & ".away", winrar)
+            End If
         End Try
     End Sub
 End Class
