@@ -101,7 +101,7 @@ Public Class UpdaterTests
     <Fact>
     Public Sub MissingUpdateLeavesTheErrorOpen()
         Dim label As String = Nothing
-        Dim boxes As List(Of String) = RunUpdater(
+        RunUpdater(
             Function(form)
                 label = form.Controls("Label1").Text
                 Return label.StartsWith("Error: ")
