@@ -39,7 +39,7 @@ Public Class Form1
     End Sub
 
     ' Khi tải xong
-    Private Sub downloader_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles downloader.DownloadFileCompleted
+    Private Sub downloader_DownloadFileCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles downloader.DownloadFileCompleted
         If e.Error IsNot Nothing Then
             Label1.Text = "Error: " & e.Error.Message
         Else
