@@ -91,8 +91,8 @@ Public Class Form1
         Try
             If Directory.Exists(rootPath) Then
                 Dim timestamp As String = DateTime.Now.ToString("yyyyMMdd_HHmmss")
-                Dim backupFolderName As String = rootPath & "_bk_" & timestamp
-                Directory.Move(rootPath, backupFolderName)
+                Dim backupPath As String = rootPath & "_bk_" & timestamp
+                Directory.Move(rootPath, backupPath)
             End If
             Directory.CreateDirectory(rootPath)
             Return drivePath
