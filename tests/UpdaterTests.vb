@@ -56,8 +56,8 @@ Public Class UpdaterTests
     Shared Sub New()
         Dim ui As New Thread(
             Sub()
-                For Each work As Action In uiWork.GetConsumingEnumerable()
-                    work()
+                For Each job As Action In uiWork.GetConsumingEnumerable()
+                    job()
                 Next
             End Sub)
         ui.IsBackground = True
